@@ -105,7 +105,7 @@ Partial Public Class MidiGame
         End If
 
         LoadMidi(FileName)
-        InitializePlayer()
+        If MidiFile IsNot Nothing Then InitializePlayer()
     End Sub
 
     Private Sub LoadMidi(ByVal Path As String)
@@ -113,6 +113,7 @@ Partial Public Class MidiGame
         ' Offsets are converted using ticks per beat, which FPS time division does not give.
         If MidiFile.Header.IsFPS Then
             ShowMissingRequirementMessage(New Exception("Time Division in FPS is not supported."))
+            MidiFile = Nothing
             Me.Exit()
             Exit Sub
         End If
@@ -143,11 +144,12 @@ Partial Public Class MidiGame
     End Sub
 
     Protected Overrides Sub UnloadContent()
-        MidiDevice.Close()
+        MidiDevice?.Close()
     End Sub
 
     Protected Overrides Sub Update(ByVal gt As GameTime)
-        ' MidiFile stays Nothing when the dialog is cancelled, so nothing is played or drawn.
+        ' MidiFile stays Nothing when the dialog is cancelled or the file is refused, so nothing is
+        ' played or drawn.
         If Not MidiFile Is Nothing Then
             CurrentTimeTicks = Now.TimeOfDay.Ticks
             ' Song position in MIDI ticks. Time-of-day ticks are 100 ns, so 600000000 is one

@@ -14,7 +14,7 @@ Public Class Note
     ''' Pairs each note start with its end inside the same track, then orders the notes of all
     ''' tracks by start offset.
     ''' </summary>
-    Public Shared Function FromMidi(ByVal Source As MIDI) As ReusableQueue(Of DatMidiPlayer.Note)
+    Public Shared Function FromMidi(ByVal Source As Midi2XML.MIDI) As ReusableQueue(Of DatMidiPlayer.Note)
         Dim List As New List(Of Note)
         For T As Integer = 0 To Source.Track.Length - 1
             Dim OPEND As New LinkedList(Of Note)
@@ -33,7 +33,7 @@ Public Class Note
                     Dim O As NoteOffEvent = DirectCast(E, NoteOffEvent)
                     ' The earliest open note with the same channel and pitch is closed first; an
                     ' end with no open match makes First throw.
-                    Dim N As Note = OPEND.First(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
+                    Dim N As Note = OPEND.AsEnumerable.First(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
                     OPEND.Remove(N)
                     N.Length = O.TimeOffset - N.Offset
                     List.Add(N)
@@ -41,7 +41,7 @@ Public Class Note
                     'Note Off
                     Dim O As NoteOnEvent = DirectCast(E, NoteOnEvent)
                     ' A note-on with velocity zero ends a note exactly like a note-off.
-                    Dim N As Note = OPEND.First(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
+                    Dim N As Note = OPEND.AsEnumerable.First(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
                     OPEND.Remove(N)
                     N.Length = O.TimeOffset - N.Offset
                     List.Add(N)
@@ -58,7 +58,7 @@ Public Class Note
         Next
         List.Sort(Function(a, b) a.Offset - b.Offset)
         For Each NoteO As Note In List
-            If NoteO.Channel = 10 Then
+            If NoteO.Channel = 9 Then
                 NoteO.Length = 0
             End If
         Next

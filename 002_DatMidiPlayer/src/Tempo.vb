@@ -13,7 +13,7 @@ Public Class Tempo
     ''' </summary>
     Private _BPM As Double
 
-    Public Shared Function FromMidi(ByVal Source As MIDI) As DatMidiCSharpUtil.ReusableQueue(Of DatMidiPlayer.Tempo)
+    Public Shared Function FromMidi(ByVal Source As Midi2XML.MIDI) As DatMidiCSharpUtil.ReusableQueue(Of DatMidiPlayer.Tempo)
         ' Tempo events from all tracks, in offset order. BPM keeps two truncated decimals: 700000
         ' microseconds per quarter gives 85.714, stored as 85.71.
         Return New DatMidiCSharpUtil.ReusableQueue(Of Tempo)(From E As MidiEvent In Source.Track.Aggregate(CType(New MidiEvent() {}, IEnumerable(Of MidiEvent)), Function(Prev As IEnumerable(Of MidiEvent), N As MTrk) Prev.Concat(CType(N, IEnumerable(Of MidiEvent)))).Where(Function(E As MidiEvent) TypeOf E Is Midi2XML.Tempo).OrderBy(Function(E As MidiEvent) E.TimeOffset) Select New Tempo() With {

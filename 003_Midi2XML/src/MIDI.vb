@@ -152,7 +152,7 @@ Public MustInherit Class MidiEvent
                     Dim B0 As Byte = Input.ReadByte()
                     Dim B1 As Byte = Input.ReadByte()
                     Dim E As New SequenceNumber
-                    E.Value = (CUShort(B1) << 8) Or B0
+                    E.Value = (CUShort(B0) << 8) Or B1
                     result = E
                 Case &H1 'Text
                     Dim E As New TextEvent
@@ -316,9 +316,9 @@ Public Class MTrk
 
         Dim Result As New MTrk
 
-        ' Position after the chunk ID, before the 4-byte length field.
-        Dim StartPosition As Long = InputReader.Position
         Dim TrackDataChunkLen As Integer = InputReader.ReadInt32
+        ' Position after the 4-byte length field, where the buffered track data starts.
+        Dim StartPosition As Long = InputReader.Position
         ' The whole chunk is buffered so event parsing cannot run into the next chunk.
         Dim TrackDataBuffer As Byte() = InputReader.ReadBytes(TrackDataChunkLen)
         Dim TrackDataReader As New BigEndianBinaryReader(New MemoryStream(TrackDataBuffer))

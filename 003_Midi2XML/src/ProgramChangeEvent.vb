@@ -1,0 +1,10 @@
+Imports System.Xml.Serialization
+
+''' <summary>
+''' Status &amp;HCn.
+''' </summary>
+Public Class ProgramChangeEvent
+    Inherits ChannelEvent
+    <XmlAttribute>
+    Public Property Program As Byte
+End Class
