@@ -40,6 +40,24 @@ Public Class ConverterTests
         Assert.Equal(File.ReadAllBytes(OutPath), File.ReadAllBytes(InPath & ".xml"))
     End Sub
 
+    Public Class Inner
+        Public Property Size As Integer = 3
+    End Class
+
+    Public Class Outer
+        Public Property Child As New Inner
+        Public Property Name As String = "n"
+        Public Property Missing As String
+    End Class
+
+    <Fact>
+    Public Sub WritesAttributesBeforeChildElementsAndLeavesOutNothing()
+        Dim Output As New MemoryStream()
+        XMLConverter.ToXML(New Outer, "Outer", Output)
+        Dim Xml = XDocument.Load(New MemoryStream(Output.ToArray()))
+        Assert.Equal("<Outer Name=""n""><Child Size=""3"" /></Outer>", Xml.Root.ToString(SaveOptions.DisableFormatting))
+    End Sub
+
     <Fact>
     Public Sub ReadsRunningStatusVariableLengthDeltasAsAbsoluteOffsets()
         Dim Events = Parse(Smf(96, Track(

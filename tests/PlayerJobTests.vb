@@ -57,6 +57,17 @@ Public Class PlayerJobTests
             ' 96 ticks at 120 BPM, then 144 at 240 BPM: 0.875 s, where 120 BPM throughout gives 1.25 s.
             Assert.InRange(Seconds(6) - Seconds(0), 0.7, 1.1)
         End SyncLock
+
+        ' Without a tempo event, 96 ticks at 120 BPM take half a second.
+        Using Player = StartPlayer(WriteTemp(Smf(96, Track(0, &H90, 60, 100, 96, &H80, 60, 0, 0, &HFF, &H2F, 0))))
+            Dim NoteOn = Player.StandardOutput.ReadLine()
+            Dim Clock = Stopwatch.StartNew()
+            Dim NoteOff = Player.StandardOutput.ReadLine()
+            Clock.Stop()
+            Player.Kill()
+            Assert.Equal({"NoteOn 0 60 100", "NoteOff 0 60 0"}, {NoteOn, NoteOff})
+            Assert.InRange(Clock.Elapsed.TotalSeconds, 0.3, 0.7)
+        End Using
     End Sub
 
     <Fact>

@@ -5,6 +5,8 @@ Public Class PlayerRuleTests
     <Fact>
     Public Sub PairsNoteStartsWithTheirEnds()
         Dim Notes = Note.FromMidi(Parse(Smf(96, Track(
+            0, &H80, 70, 0,
+            0, &H90, 71, 0,
             0, &H90, 60, 100,
             10, &H90, 60, 90,
             10, &H90, 60, 0,
@@ -16,8 +18,8 @@ Public Class PlayerRuleTests
             0, &H90, 67, 100,
             40, &HFF, &H2F, 0)))).PeekAll().ToList()
 
-        ' Velocity 0 ends the earliest open 60 first; 67 is never closed and lasts to the track's
-        ' end; channel 9 is percussion, channel 10 is not.
+        ' Ends with no open note are ignored; velocity 0 ends the earliest open 60 first; 67 is
+        ' never closed and lasts to the track's end; channel 9 is percussion, channel 10 is not.
         Assert.Equal({"0:60:20:100", "10:60:20:90", "30:36:0:100", "40:64:20:100", "60:67:40:100"},
                      Notes.Select(Function(N) $"{N.Offset}:{N.Pitch}:{N.Length}:{N.Velocity}"))
     End Sub

@@ -109,7 +109,7 @@ Partial Public Class MidiGame
     End Sub
 
     Private Sub LoadMidi(ByVal Path As String)
-        MidiFile = Midi2XML.MIDI.FromStream(New IO.FileStream(Path, IO.FileMode.Open))
+        MidiFile = Midi2XML.MIDI.FromStream(New IO.FileStream(Path, IO.FileMode.Open, IO.FileAccess.Read))
         ' Offsets are converted using ticks per beat, which FPS time division does not give.
         If MidiFile.Header.IsFPS Then
             ShowMissingRequirementMessage(New Exception("Time Division in FPS is not supported."))
@@ -132,11 +132,12 @@ Partial Public Class MidiGame
     End Sub
 
     Private Sub InitializePlayer()
-        CurrentBPM = TempoList.Peek.BPM
+        ' Without a tempo event the song plays at 120 BPM from its start.
+        CurrentBPM = If(TempoList.HasElementLeft, TempoList.Peek.BPM, 120)
         ' Playback begins two seconds after now, so the position starts below the first tempo
         ' offset and no note sounds yet.
-        BPMStartTick = (Now.TimeOfDay + TimeSpan.FromSeconds(2)).Ticks
-        BPMStartOffset = TempoList.Peek.Offset
+        BPMStartTick = (Date.UtcNow + TimeSpan.FromSeconds(2)).Ticks
+        BPMStartOffset = If(TempoList.HasElementLeft, TempoList.Peek.Offset, 0)
         KeyDown = New Integer(87) {}
 
         DrawBlackNoteSequence = New List(Of DrawNoteSequenceNode)()
@@ -151,8 +152,8 @@ Partial Public Class MidiGame
         ' MidiFile stays Nothing when the dialog is cancelled or the file is refused, so nothing is
         ' played or drawn.
         If Not MidiFile Is Nothing Then
-            CurrentTimeTicks = Now.TimeOfDay.Ticks
-            ' Song position in MIDI ticks. Time-of-day ticks are 100 ns, so 600000000 is one
+            CurrentTimeTicks = Date.UtcNow.Ticks
+            ' Song position in MIDI ticks. DateTime ticks are 100 ns, so 600000000 is one
             ' minute. For example, at 480 ticks per beat and 120 BPM, one second (10000000)
             ' advances 480*120/600000000*10000000 = 960 ticks, two beats.
             CurrentOffset = (TicksPerBeat * CurrentBPM / 600000000) * CType(CurrentTimeTicks - BPMStartTick, Double) + BPMStartOffset

@@ -32,8 +32,9 @@ Public Class Note
                     'Note Off
                     Dim O As NoteOffEvent = DirectCast(E, NoteOffEvent)
                     ' The earliest open note with the same channel and pitch is closed first; an
-                    ' end with no open match makes First throw.
-                    Dim N As Note = OPEND.AsEnumerable.First(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
+                    ' end with no open match is ignored.
+                    Dim N As Note = OPEND.AsEnumerable.FirstOrDefault(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
+                    If N Is Nothing Then Continue For
                     OPEND.Remove(N)
                     N.Length = O.TimeOffset - N.Offset
                     List.Add(N)
@@ -41,7 +42,8 @@ Public Class Note
                     'Note Off
                     Dim O As NoteOnEvent = DirectCast(E, NoteOnEvent)
                     ' A note-on with velocity zero ends a note exactly like a note-off.
-                    Dim N As Note = OPEND.AsEnumerable.First(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
+                    Dim N As Note = OPEND.AsEnumerable.FirstOrDefault(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
+                    If N Is Nothing Then Continue For
                     OPEND.Remove(N)
                     N.Length = O.TimeOffset - N.Offset
                     List.Add(N)

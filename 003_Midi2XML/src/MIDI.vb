@@ -250,8 +250,8 @@ Public MustInherit Class MidiEvent
         End If
 
         result.TimeOffset = [TO]
-        ' Every event, including meta and sysex, becomes the running status for the next event.
-        PreviousStatusByte = Status
+        ' Only channel events become the running status; meta and sysex events leave it as it was.
+        If Status < &HF0 Then PreviousStatusByte = Status
 
         Return result
     End Function

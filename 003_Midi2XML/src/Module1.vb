@@ -19,7 +19,7 @@ Module Module1
         End If
         Console.WriteLine()
 
-        Dim MidiData As MIDI = MIDI.FromStream(New FileStream(InPath, FileMode.Open))
+        Dim MidiData As MIDI = MIDI.FromStream(New FileStream(InPath, FileMode.Open, FileAccess.Read))
 
         Dim Writer As New FileStream(OutPath, FileMode.Create)
         XMLConverter.ToXML(MidiData, "MIDI", Writer)

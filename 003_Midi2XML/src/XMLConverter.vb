@@ -48,6 +48,8 @@ Module XMLConverter
     ''' <param name="ElementName">The name of the XML node representing the object.</param>
     ''' <param name="Writer">The writer to write the generated XML to.</param>
     Public Sub ToXML(ByVal o As Object, ByVal ElementName As String, ByVal Writer As XmlWriter)
+        ' A property that holds Nothing is left out.
+        If o Is Nothing Then Exit Sub
         'if the given object is a custome object that implements XMLConvertible
         If TypeOf o Is IXMLConvertible Then
             ' The object writes its own element, so ElementName is not used here.
@@ -77,14 +79,14 @@ Module XMLConverter
         Else
             Writer.WriteStartElement(ElementName)
 
-            ' Primitive properties go first because they become attributes, and XmlWriter accepts
-            ' attributes only before any child content is written. NonPublic is included, so
-            ' private properties are written too.
+            ' Primitive properties go first, then String and array properties, because they become
+            ' attributes, and XmlWriter accepts attributes only before any child content is
+            ' written. NonPublic is included, so private properties are written too.
             For Each SingleField In o.GetType.GetProperties(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic).Where(Function(p) p.PropertyType.IsPrimitive).Select(Function(p) p)
                 ToXML(SingleField.GetValue(o, Nothing), SingleField.Name, Writer)
             Next
 
-            For Each SingleField In o.GetType.GetProperties(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic).Where(Function(p) Not p.PropertyType.IsPrimitive).Select(Function(p) p)
+            For Each SingleField In o.GetType.GetProperties(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic).Where(Function(p) Not p.PropertyType.IsPrimitive).OrderBy(Function(p) Not (p.PropertyType Is GetType(String) OrElse p.PropertyType.IsArray)).Select(Function(p) p)
                 ToXML(SingleField.GetValue(o, Nothing), SingleField.Name, Writer)
             Next
 
