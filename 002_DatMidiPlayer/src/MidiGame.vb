@@ -156,7 +156,7 @@ Partial Public Class MidiGame
             ' Song position in MIDI ticks. DateTime ticks are 100 ns, so 600000000 is one
             ' minute. For example, at 480 ticks per beat and 120 BPM, one second (10000000)
             ' advances 480*120/600000000*10000000 = 960 ticks, two beats.
-            CurrentOffset = (TicksPerBeat * CurrentBPM / 600000000) * CType(CurrentTimeTicks - BPMStartTick, Double) + BPMStartOffset
+            CurrentOffset = (TicksPerBeat * CurrentBPM / 600000000) * (CurrentTimeTicks - BPMStartTick) + BPMStartOffset
 
             While TempoList.HasElementLeft AndAlso TempoList.Peek.Offset <= CurrentOffset
                 Dim Current As Tempo = TempoList.Pop
@@ -164,12 +164,12 @@ Partial Public Class MidiGame
                 ' the old BPM and old start offset, so it must run before either is replaced. For
                 ' example, a change at offset 960 from 0, at 120 BPM and 480 ticks per beat, lies
                 ' 10000000 ticks (1 s) later.
-                BPMStartTick = BPMStartTick + CDec(CType(Current.Offset - BPMStartOffset, Double) / CurrentBPM * 600000000 / CType(TicksPerBeat, Double))
+                BPMStartTick = BPMStartTick + CDec((Current.Offset - BPMStartOffset) / CurrentBPM * 600000000 / TicksPerBeat)
                 BPMStartOffset = Current.Offset
                 CurrentBPM = Current.BPM
                 ' Recomputed under the new tempo so the next loop test and the note and event
                 ' passes use it.
-                CurrentOffset = (TicksPerBeat * CurrentBPM / 600000000) * CType(CurrentTimeTicks - BPMStartTick, Double) + CType(BPMStartOffset, Double)
+                CurrentOffset = (TicksPerBeat * CurrentBPM / 600000000) * (CurrentTimeTicks - BPMStartTick) + BPMStartOffset
             End While
 
             ' In-place compaction: kept notes shift left by the number already removed, preserving
@@ -263,27 +263,27 @@ Partial Public Class MidiGame
                 ' 0.15 units per MIDI tick, so a 480-tick beat is 72 units tall. The note end is
                 ' the top of the bar, the start its bottom, each with a 3-unit cap.
                 Dim DownEndLocation As Single = Y - CSng(E.Offset + E.Length - CurrentOffset) * UnitScale - 1
-                Dim DownStartLocation As Single = CSng(DownEndLocation + 3)
+                Dim DownStartLocation As Single = DownEndLocation + 3
                 Dim UpStartLocation As Single = Y - CSng(E.Offset - CurrentOffset) * UnitScale + 1
-                Dim UpEndLocation As Single = CSng(UpStartLocation - 3)
+                Dim UpEndLocation As Single = UpStartLocation - 3
                 ' Once the note has started, the bottom cap is pinned to the keyboard top and is
                 ' then skipped below.
                 If UpStartLocation > Y Then
                     UpEndLocation = Y
-                    UpStartLocation = CSng(UpEndLocation + 3)
+                    UpStartLocation = UpEndLocation + 3
                 End If
                 ' For very short notes the caps would overlap; the top cap moves up and the body
                 ' height becomes zero.
                 If DownStartLocation > UpEndLocation Then
                     DownStartLocation = UpEndLocation
-                    DownEndLocation = CSng(DownStartLocation - 3)
+                    DownEndLocation = DownStartLocation - 3
                 End If
 
                 ' Stops at the first note starting above the view, which relies on the remaining
                 ' notes coming in start-offset order.
                 If UpStartLocation - 1 <= 0 Then Exit For
 
-                Dim X As Single = CSng(KeyImageLoader.KeyXOffsetDictionary(E.Pitch - 21) - 2)
+                Dim X As Single = KeyImageLoader.KeyXOffsetDictionary(E.Pitch - 21) - 2
                 Dim SkinLocationX As Integer
                 If Not IsBlack Then
                     SkinLocationX = 58 - 2

@@ -82,11 +82,11 @@ Module XMLConverter
             ' Primitive properties go first, then String and array properties, because they become
             ' attributes, and XmlWriter accepts attributes only before any child content is
             ' written. NonPublic is included, so private properties are written too.
-            For Each SingleField In o.GetType.GetProperties(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic).Where(Function(p) p.PropertyType.IsPrimitive).Select(Function(p) p)
+            For Each SingleField In o.GetType.GetProperties(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic).Where(Function(p) p.PropertyType.IsPrimitive)
                 ToXML(SingleField.GetValue(o, Nothing), SingleField.Name, Writer)
             Next
 
-            For Each SingleField In o.GetType.GetProperties(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic).Where(Function(p) Not p.PropertyType.IsPrimitive).OrderBy(Function(p) Not (p.PropertyType Is GetType(String) OrElse p.PropertyType.IsArray)).Select(Function(p) p)
+            For Each SingleField In o.GetType.GetProperties(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic).Where(Function(p) Not p.PropertyType.IsPrimitive).OrderBy(Function(p) Not (p.PropertyType Is GetType(String) OrElse p.PropertyType.IsArray))
                 ToXML(SingleField.GetValue(o, Nothing), SingleField.Name, Writer)
             Next
 
