@@ -153,10 +153,10 @@ Partial Public Class MidiGame
         ' played or drawn.
         If Not MidiFile Is Nothing Then
             CurrentTimeTicks = Date.UtcNow.Ticks
-            ' Song position in MIDI ticks. DateTime ticks are 100 ns, so 600000000 is one
-            ' minute. For example, at 480 ticks per beat and 120 BPM, one second (10000000)
+            ' Song position in MIDI ticks. DateTime ticks are 100 ns, so TicksPerMinute is
+            ' 600000000. For example, at 480 ticks per beat and 120 BPM, one second (10000000)
             ' advances 480*120/600000000*10000000 = 960 ticks, two beats.
-            CurrentOffset = (TicksPerBeat * CurrentBPM / 600000000) * (CurrentTimeTicks - BPMStartTick) + BPMStartOffset
+            CurrentOffset = (TicksPerBeat * CurrentBPM / TimeSpan.TicksPerMinute) * (CurrentTimeTicks - BPMStartTick) + BPMStartOffset
 
             While TempoList.HasElementLeft AndAlso TempoList.Peek.Offset <= CurrentOffset
                 Dim Current As Tempo = TempoList.Pop
@@ -164,12 +164,12 @@ Partial Public Class MidiGame
                 ' the old BPM and old start offset, so it must run before either is replaced. For
                 ' example, a change at offset 960 from 0, at 120 BPM and 480 ticks per beat, lies
                 ' 10000000 ticks (1 s) later.
-                BPMStartTick = BPMStartTick + CDec((Current.Offset - BPMStartOffset) / CurrentBPM * 600000000 / TicksPerBeat)
+                BPMStartTick = BPMStartTick + CDec((Current.Offset - BPMStartOffset) / CurrentBPM * TimeSpan.TicksPerMinute / TicksPerBeat)
                 BPMStartOffset = Current.Offset
                 CurrentBPM = Current.BPM
                 ' Recomputed under the new tempo so the next loop test and the note and event
                 ' passes use it.
-                CurrentOffset = (TicksPerBeat * CurrentBPM / 600000000) * (CurrentTimeTicks - BPMStartTick) + BPMStartOffset
+                CurrentOffset = (TicksPerBeat * CurrentBPM / TimeSpan.TicksPerMinute) * (CurrentTimeTicks - BPMStartTick) + BPMStartOffset
             End While
 
             ' In-place compaction: kept notes shift left by the number already removed, preserving

@@ -19,6 +19,6 @@ Public Class Tempo
         Return New DatMidiCSharpUtil.ReusableQueue(Of Tempo)(From E As MidiEvent In Source.Track.Aggregate(CType(New MidiEvent() {}, IEnumerable(Of MidiEvent)), Function(Prev As IEnumerable(Of MidiEvent), N As MTrk) Prev.Concat(N)).Where(Function(E As MidiEvent) TypeOf E Is Midi2XML.Tempo).OrderBy(Function(E As MidiEvent) E.TimeOffset) Select New Tempo() With {
                                                                     .Offset = E.TimeOffset,
                                                                     .MPQN = DirectCast(E, Midi2XML.Tempo).MicrosecondsPerQuarterNote,
-                                                                    ._BPM = Math.Floor(60000000 / DirectCast(E, Midi2XML.Tempo).MicrosecondsPerQuarterNote * 100) / 100})
+                                                                    ._BPM = Math.Floor(Midi2XML.MIDI.MicroSecondsPerMinute / DirectCast(E, Midi2XML.Tempo).MicrosecondsPerQuarterNote * 100) / 100})
     End Function
 End Class
