@@ -202,20 +202,20 @@ Partial Public Class MidiGame
             While ChannelEventList.HasElementLeft AndAlso ChannelEventList.Peek.TimeOffset <= CurrentOffset
                 Dim E As ChannelEvent = ChannelEventList.Pop()
                 If TypeOf E Is NoteOffEvent Then
-                    Dim EventType As NoteOffEvent = CType(E, NoteOffEvent)
-                    MidiDevice.SendNoteOff(EventType.Channel, EventType.Pitch, EventType.Velocity)
+                    Dim Message As NoteOffEvent = CType(E, NoteOffEvent)
+                    MidiDevice.SendNoteOff(Message.Channel, Message.Pitch, Message.Velocity)
                 ElseIf TypeOf E Is NoteOnEvent Then
-                    Dim EventType As NoteOnEvent = CType(E, NoteOnEvent)
-                    MidiDevice.SendNoteOn(EventType.Channel, EventType.Pitch, EventType.Velocity)
+                    Dim Message As NoteOnEvent = CType(E, NoteOnEvent)
+                    MidiDevice.SendNoteOn(Message.Channel, Message.Pitch, Message.Velocity)
                 ElseIf TypeOf E Is ControlChangeEvent Then
-                    Dim EventType As ControlChangeEvent = CType(E, ControlChangeEvent)
-                    MidiDevice.SendControlChange(EventType.Channel, EventType.Control, EventType.Value)
+                    Dim Message As ControlChangeEvent = CType(E, ControlChangeEvent)
+                    MidiDevice.SendControlChange(Message.Channel, Message.Control, Message.Value)
                 ElseIf TypeOf E Is ProgramChangeEvent Then
-                    Dim EventType As ProgramChangeEvent = CType(E, ProgramChangeEvent)
-                    MidiDevice.SendProgramChange(EventType.Channel, EventType.Program)
+                    Dim Message As ProgramChangeEvent = CType(E, ProgramChangeEvent)
+                    MidiDevice.SendProgramChange(Message.Channel, Message.Program)
                 ElseIf TypeOf E Is PitchBendEvent Then
-                    Dim EventType As PitchBendEvent = CType(E, PitchBendEvent)
-                    MidiDevice.SendPitchBend(EventType.Channel, EventType.Value)
+                    Dim Message As PitchBendEvent = CType(E, PitchBendEvent)
+                    MidiDevice.SendPitchBend(Message.Channel, Message.Value)
                 End If
             End While
         End If
@@ -290,14 +290,14 @@ Partial Public Class MidiGame
                 Else
                     SkinLocationX = 151 - 2
                 End If
-                Dim WidthDictionary As Integer = KeyImageLoader.KeyWidthDictionary(E.Pitch - 21) + 2
+                Dim BarWidth As Integer = KeyImageLoader.KeyWidthDictionary(E.Pitch - 21) + 2
 
                 If UpStartLocation <= Y Then
                     DrawNoteSequence.Add(New DrawNoteSequenceNode() With {
                         .Position = New Vector2(X, UpEndLocation),
                         .TileX = SkinLocationX,
                         .TileY = 250,
-                        .TileWidth = WidthDictionary,
+                        .TileWidth = BarWidth,
                         .TileHeight = 3,
                         .YScale = 1
                     })
@@ -307,7 +307,7 @@ Partial Public Class MidiGame
                     .Position = New Vector2(X, DownStartLocation),
                     .TileX = SkinLocationX,
                     .TileY = 241,
-                    .TileWidth = WidthDictionary,
+                    .TileWidth = BarWidth,
                     .TileHeight = 1,
                     .YScale = UpEndLocation - DownStartLocation
                 })
@@ -316,7 +316,7 @@ Partial Public Class MidiGame
                     .Position = New Vector2(X, DownEndLocation),
                     .TileX = SkinLocationX,
                     .TileY = 231,
-                    .TileWidth = WidthDictionary,
+                    .TileWidth = BarWidth,
                     .TileHeight = 3,
                     .YScale = 1
                 })

@@ -17,7 +17,7 @@ Public Class Note
     Public Shared Function FromMidi(ByVal Source As Midi2XML.MIDI) As ReusableQueue(Of DatMidiPlayer.Note)
         Dim List As New List(Of Note)
         For T As Integer = 0 To Source.Track.Length - 1
-            Dim OPEND As New LinkedList(Of Note)
+            Dim OpenNotes As New LinkedList(Of Note)
             For Each E As MidiEvent In Source.Track(T)
                 If TypeOf E Is NoteOnEvent AndAlso DirectCast(E, NoteOnEvent).Velocity > 0 Then
                     'Note On
@@ -27,24 +27,24 @@ Public Class Note
                     N.Channel = DirectCast(E, NoteOnEvent).Channel
                     N.Pitch = DirectCast(E, NoteOnEvent).Pitch
                     N.Velocity = DirectCast(E, NoteOnEvent).Velocity
-                    OPEND.AddLast(N)
+                    OpenNotes.AddLast(N)
                 ElseIf TypeOf E Is NoteOffEvent Then
                     'Note Off
                     Dim O As NoteOffEvent = DirectCast(E, NoteOffEvent)
                     ' The earliest open note with the same channel and pitch is closed first; an
                     ' end with no open match is ignored.
-                    Dim N As Note = OPEND.AsEnumerable.FirstOrDefault(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
+                    Dim N As Note = OpenNotes.AsEnumerable.FirstOrDefault(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
                     If N Is Nothing Then Continue For
-                    OPEND.Remove(N)
+                    OpenNotes.Remove(N)
                     N.Length = O.TimeOffset - N.Offset
                     List.Add(N)
                 ElseIf TypeOf E Is NoteOnEvent AndAlso DirectCast(E, NoteOnEvent).Velocity = 0 Then
                     'Note Off
                     Dim O As NoteOnEvent = DirectCast(E, NoteOnEvent)
                     ' A note-on with velocity zero ends a note exactly like a note-off.
-                    Dim N As Note = OPEND.AsEnumerable.FirstOrDefault(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
+                    Dim N As Note = OpenNotes.AsEnumerable.FirstOrDefault(Function(M As Note) M.Channel = O.Channel And M.Pitch = O.Pitch)
                     If N Is Nothing Then Continue For
-                    OPEND.Remove(N)
+                    OpenNotes.Remove(N)
                     N.Length = O.TimeOffset - N.Offset
                     List.Add(N)
                 End If
@@ -52,16 +52,16 @@ Public Class Note
             ' Notes never closed last until the track's final event, so each track needs at least
             ' one event.
             Dim LastOffset As Integer = Source.Track(T)(Source.Track(T).Count - 1).TimeOffset
-            For Each N As Note In OPEND
+            For Each N As Note In OpenNotes
                 N.Length = LastOffset - N.Offset
                 List.Add(N)
             Next
-            OPEND.Clear()
+            OpenNotes.Clear()
         Next
         List.Sort(Function(a, b) a.Offset - b.Offset)
-        For Each NoteO As Note In List
-            If NoteO.Channel = 9 Then
-                NoteO.Length = 0
+        For Each N As Note In List
+            If N.Channel = 9 Then
+                N.Length = 0
             End If
         Next
         Return New ReusableQueue(Of Note)(List)

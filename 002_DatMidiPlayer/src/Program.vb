@@ -6,9 +6,9 @@ Module Program
     <STAThread>
     Sub Main(ByVal args() As String)
         ' Only the first argument is used; without one, an empty path is passed.
-        Dim Midifile As String = ""
-        If args.Length > 0 Then Midifile = args(0)
-        Using Game = New MidiGame(Midifile)
+        Dim FileName As String = ""
+        If args.Length > 0 Then FileName = args(0)
+        Using Game = New MidiGame(FileName)
             Game.Run()
         End Using
     End Sub

@@ -69,7 +69,7 @@ Public MustInherit Class MidiEvent
     ''' position. PreviousStatusByte carries running status between calls.
     ''' </summary>
     Public Shared Function FromStream(Input As BigEndianBinaryReader, ExceptionOffsetPosition As Long, ByRef PreviousStatusByte As Byte) As MidiEvent
-        Dim [TO] As Integer = Input.ReadVariableLengthInt
+        Dim DeltaTime As Integer = Input.ReadVariableLengthInt
 
         Dim Status As Byte
         ' Running status: a byte with the top bit clear is data, so the status is omitted and the
@@ -249,7 +249,7 @@ Public MustInherit Class MidiEvent
             Throw New MidiFileFormatException(Input.Position + ExceptionOffsetPosition - 1, "Unknown Event Type 0x" & Status.ToString("X2"))
         End If
 
-        result.TimeOffset = [TO]
+        result.TimeOffset = DeltaTime
         ' Only channel events become the running status; meta and sysex events leave it as it was.
         If Status < &HF0 Then PreviousStatusByte = Status
 
@@ -295,9 +295,9 @@ Public Class MThd
 
             ' The top bit selects SMPTE frame-based timing; the other 15 bits stay in
             ' TimeDivision, e.g. &H01E0 gives 480 with IsFPS False.
-            Dim tmp As Short = InputReader.ReadInt16
-            .TimeDivision = tmp And Short.MaxValue
-            .IsFPS = (tmp And &H8000) <> 0
+            Dim Division As Short = InputReader.ReadInt16
+            .TimeDivision = Division And Short.MaxValue
+            .IsFPS = (Division And &H8000) <> 0
         End With
 
         Return m
