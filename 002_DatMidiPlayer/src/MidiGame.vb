@@ -231,7 +231,7 @@ Partial Public Class MidiGame
 
             ' Top of the keyboard in unscaled units; bars fall towards this line.
             Dim Y As Integer = CType(GraphicsDevice.Viewport.Height / TransformMatrix.M22, Integer) - 61
-            For Index As Integer = 21 To 107 + 1
+            For Index As Integer = 21 To 108
                 If KeyDown(Index - 21) = 0 Then
                     spb.Draw(T_Keys, New Vector2(KeyImageLoader.GetKeyXOffset(Index), Y), KeyImageLoader.GetKeyUp(Index), Color.White)
                 Else
